@@ -10,10 +10,10 @@ Module core
         Dim lineread As String
         Dim line As String()
 
-        ' Lowercased, so "EXIT" also quits.
-        filepath = LCase(Console.ReadLine())
+        filepath = Console.ReadLine()
 
-        While filepath <> "exit"
+        ' Lowercased, so "EXIT" also quits.
+        While LCase(filepath) <> "exit"
             If System.IO.File.Exists(filepath) = True Then
                 Try
                     Dim strmReader As New System.IO.StreamReader(filepath, System.Text.Encoding.Unicode)
@@ -42,21 +42,21 @@ Module core
                     End While
                     strmReader.Close()
                     ' Overwrites any existing output, UTF-16 like the input.
-                    strmWriter = New System.IO.StreamWriter("conv" & filepath, False, System.Text.Encoding.Unicode)
+                    strmWriter = New System.IO.StreamWriter("conv" & System.IO.Path.GetFileName(filepath), False, System.Text.Encoding.Unicode)
                     strmWriter.WriteLine("START_LOCATIONS")
                     strmWriter.Write(converted)
                     strmWriter.Write("END_OF_LOCATIONS")
                     strmWriter.Close()
                     Console.WriteLine()
-                    Console.WriteLine("Succesful upgrade. Output file: conv" & filepath)
-                    filepath = LCase(Console.ReadLine())
+                    Console.WriteLine("Succesful upgrade. Output file: conv" & System.IO.Path.GetFileName(filepath))
+                    filepath = Console.ReadLine()
                 Catch ex As Exception
                     Console.WriteLine("Upgrade: failed")
-                    filepath = LCase(Console.ReadLine())
+                    filepath = Console.ReadLine()
                 End Try
             Else
                 Console.WriteLine("This file doesn't exist!")
-                filepath = LCase(Console.ReadLine())
+                filepath = Console.ReadLine()
             End If
         End While
         End

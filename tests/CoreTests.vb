@@ -1,0 +1,40 @@
+Public Class CoreTests
+
+    ' Starts the built program in the folder, types the lines and returns what it printed.
+    Private Shared Function Run(folder As String, ParamArray typed As String()) As String
+        Dim info As New ProcessStartInfo("dotnet", Path.Combine(AppContext.BaseDirectory, "LocationConverter.dll")) With {
+            .WorkingDirectory = folder, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using program = Process.Start(info)
+            Dim output = program.StandardOutput.ReadToEndAsync()
+            program.StandardInput.Write(String.Join(vbLf, typed) & vbLf)
+            program.StandardInput.Close()
+            Dim ended = program.WaitForExit(30000)
+            If Not ended Then program.Kill()
+            Assert.True(ended, "the program did not quit on exit")
+            Return output.Result
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub UpgradesAFileTypedByItsFullPath()
+        Dim folder = Directory.CreateTempSubdirectory().FullName
+        Dim locations = Path.Combine(folder, "MyLocs.txt")
+        File.WriteAllText(locations, "LOCATIONS" & vbCrLf & "Home" & vbCrLf & "a|b|c|d|e|f" & vbCrLf & "END_OF_LOCATIONS", Encoding.Unicode)
+        Dim output = Run(folder, locations, "exit")
+        Assert.Contains("Succesful upgrade. Output file: convMyLocs.txt", output)
+        Assert.Equal({"START_LOCATIONS", "0|Home", "1|a\b|c|d|e|f", "END_OF_LOCATIONS"},
+                     File.ReadAllLines(Path.Combine(folder, "convMyLocs.txt"), Encoding.Unicode))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsMissingAndBrokenFilesAndQuitsOnExitInCapitals()
+        Dim folder = Directory.CreateTempSubdirectory().FullName
+        File.WriteAllText(Path.Combine(folder, "short.txt"), "LOCATIONS" & vbCrLf & "a|b|c" & vbCrLf & "END_OF_LOCATIONS", Encoding.Unicode)
+        File.WriteAllText(Path.Combine(folder, "unended.txt"), "LOCATIONS" & vbCrLf & "Home", Encoding.Unicode)
+        Dim output = Run(folder, "missing.txt", "short.txt", "unended.txt", "EXIT")
+        Assert.Contains("This file doesn't exist!", output)
+        Assert.Equal(2, Regex.Matches(output, "Upgrade: failed").Count)
+        Assert.Empty(Directory.GetFiles(folder, "conv*"))
+    End Sub
+
+End Class
