@@ -12,11 +12,12 @@ Module core
 
         filepath = Console.ReadLine()
 
-        ' Lowercased, so "EXIT" also quits.
-        While LCase(filepath) <> "exit"
+        ' Lowercased, so "EXIT" also quits; the end of input (Nothing) quits too.
+        While filepath IsNot Nothing AndAlso LCase(filepath) <> "exit"
             If System.IO.File.Exists(filepath) = True Then
+                Dim strmReader As System.IO.StreamReader = Nothing
                 Try
-                    Dim strmReader As New System.IO.StreamReader(filepath, System.Text.Encoding.Unicode)
+                    strmReader = New System.IO.StreamReader(filepath, System.Text.Encoding.Unicode)
                     Dim strmWriter As System.IO.StreamWriter
                     converted = ""
                     lineread = ""
@@ -51,6 +52,7 @@ Module core
                     Console.WriteLine("Succesful upgrade. Output file: conv" & System.IO.Path.GetFileName(filepath))
                     filepath = Console.ReadLine()
                 Catch ex As Exception
+                    If strmReader IsNot Nothing Then strmReader.Close()
                     Console.WriteLine("Upgrade: failed")
                     filepath = Console.ReadLine()
                 End Try
