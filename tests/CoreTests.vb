@@ -5,7 +5,6 @@ Public Class CoreTests
         Dim program = Process.Start(New ProcessStartInfo("dotnet", Path.Combine(AppContext.BaseDirectory, "LocationConverter.dll")) With {
             .WorkingDirectory = folder, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         program.StandardInput.Write(String.Join(vbLf, typed) & vbLf)
-        program.StandardInput.Flush()
         Return program
     End Function
 
